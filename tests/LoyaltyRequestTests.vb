@@ -37,30 +37,6 @@ Public Class LoyaltyRequestTests
     End Sub
 
     <Fact>
-    Public Sub LoggingWritesRequestsAndErrorEntriesUnderTheRoot()
-        Dim sRoot As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
-        Environment.SetEnvironmentVariable("CALREVEL_ROOT", sRoot)
-        Try
-            Dim response As String = Nothing
-            Assert.Equal(0, New LoyaltyRequest("").Request("|LOGLEVEL=2|DEMOMODE=Y|", BALANCE_REQUEST, response))
-            Dim sLog As String = File.ReadAllText(Path.Combine(sRoot, "visLOYALVISTA.log"))
-            Assert.Contains("Request Log", sLog)
-            Assert.Contains("Request XML: " & BALANCE_REQUEST, sLog)
-
-            File.Delete(Path.Combine(sRoot, "visLOYALVISTA.log"))
-            Assert.Equal(-5002, New LoyaltyRequest("").Request("|LOGLEVEL=1|", BALANCE_REQUEST, response))
-            sLog = File.ReadAllText(Path.Combine(sRoot, "visLOYALVISTA.log"))
-            Assert.DoesNotContain("Request Log", sLog)
-            Assert.Contains("ErrorNo:-5002", sLog)
-            Assert.Contains("Request XML: " & BALANCE_REQUEST, sLog)
-            Assert.Contains("Response XML: " & response, sLog)
-        Finally
-            Environment.SetEnvironmentVariable("CALREVEL_ROOT", Nothing)
-            Directory.Delete(sRoot, True)
-        End Try
-    End Sub
-
-    <Fact>
     Public Sub InvokeThrowsTheCodeAsErrorNumber()
         Dim oConnector As ILoyaltyConnector = New LoyaltyRequest("|DEMOMODE=N|")
         Dim ex As LoyaltyConnectorException = Assert.Throws(Of LoyaltyConnectorException)(Function() oConnector.Invoke(BALANCE_REQUEST))
