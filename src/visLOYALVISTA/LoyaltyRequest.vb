@@ -13,8 +13,8 @@ Imports Calrevel.Loyalty.Support
 Namespace visLOYALVISTA
 
 ''' <summary>
-''' Each Request call resets the per-call state first: log flags, response, settings, version and
-''' date. The compression flag is not reset there.
+''' Each Request call resets the per-call state first: log flags, response, compression flag,
+''' settings, version and date.
 ''' </summary>
 <RequiresInitialization()> _
 Public Class LoyaltyRequest
@@ -334,7 +334,7 @@ Public Class LoyaltyRequest
         sRTNStr &= ResponseCode
         sRTNStr += "</Param>" & _
                       "<Param Name=""ResponseDesc"">"
-        sRTNStr += ResponseDesc
+        sRTNStr += System.Security.SecurityElement.Escape(ResponseDesc)
         sRTNStr += "</Param>" & _
                       "</DataItem>" & _
                     "</CalrevelLoyaltyMsg>"
@@ -375,6 +375,7 @@ Public Class LoyaltyRequest
             mbResponseLogged = False
             ' Clear Response
             msResponseData = ""
+            mbCompressXML = False
 
             msRequestData = RequestData        ' Store the Original Request XML 
             ' Version and date must be set before the first ErrorMgr call, because every log
