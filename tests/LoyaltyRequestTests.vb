@@ -20,7 +20,7 @@ Public Class LoyaltyRequestTests
         Assert.Equal(0, New LoyaltyRequest("").Request("|DEMOMODE=y|", BALANCE_REQUEST, response))
         Assert.Equal(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DemoLoyaltyResponses", "BALANCE.xml")), response)
 
-        Assert.Equal(0, New LoyaltyRequest("").Request("|DEMOMODE=Y|", BALANCE_REQUEST.Replace("balance", "NOSUCHTYPE"), response))
+        Assert.Equal(0, New LoyaltyRequest("").Request("|DEMOMODE=Y|", BALANCE_REQUEST.Replace("balance", "NO&amp;SUCH"), response))
         Assert.Contains("<MsgType>CONNECTORERROR</MsgType>", response)
         Assert.Equal("10", Param(response, "ResponseCode"))
     End Sub

@@ -42,8 +42,11 @@ Public Class ServiceTests
     <InlineData("|XMLCOMPRESSION=y|", "InvokeLoyaltyCompressed")>
     <InlineData("|XMLCOMPRESSION=Y|BATCH=Y|", "InvokeBatchLoyalty")>
     Public Sub SendGoesToTheOperationOfItsSettings(ByVal settings As String, ByVal operation As String)
+        ' One instance: a compressed send before must leave the next send to its own settings.
+        Dim oRequest As New LoyaltyRequest("")
         Dim response As String = Nothing
-        Assert.Equal(0, Send(settings, REQUEST, response))
+        Assert.Equal(0, oRequest.Request("|SERVICEURL=" & _url & "|XMLCOMPRESSION=Y|", REQUEST, response))
+        Assert.Equal(0, oRequest.Request("|SERVICEURL=" & _url & settings, REQUEST, response))
         Assert.Equal(operation, LoyaltyRequestTests.Param(response, "ResponseDesc"))
         Assert.Contains("<MsgID>42</MsgID>", response)
         Assert.Contains("<MsgType>EARN</MsgType>", response)
