@@ -55,9 +55,13 @@ Public Class LoyaltyService
                 oBody = <soap:Fault xmlns:soap="http://schemas.xmlsoap.org/soap/envelope/"><faultcode>soap:Server</faultcode><faultstring><%= ex.Message %></faultstring></soap:Fault>
             End Try
             oContext.Response.ContentType = "text/xml; charset=utf-8"
-            Using oWriter As New StreamWriter(oContext.Response.OutputStream)
-                oWriter.Write(New XElement(SOAP + "Envelope", New XElement(SOAP + "Body", oBody)).ToString())
-            End Using
+            Try
+                Using oWriter As New StreamWriter(oContext.Response.OutputStream)
+                    oWriter.Write(New XElement(SOAP + "Envelope", New XElement(SOAP + "Body", oBody)).ToString())
+                End Using
+            Catch ex As IOException
+                ' the caller has gone (a cancelled call): drop the answer and serve the next one
+            End Try
         Loop
     End Sub
 
