@@ -517,7 +517,7 @@ Public Class LoyaltyRequest
             ' Only responses that reach this point are logged at level 2. Error paths rely on
             ' ErrorMgr instead.
             If (mnLogLevel = 2) Then LogResponse()
-            Return 0 ' OK
+            Return RETURNCODE.OK
         Catch ex As System.Net.WebException
             msResponseData = ErrorResponse(RETURNCODE.ERR_SVC_EXCEPTION, "Web Service Exception: " & ex.Message.ToString())
             ErrorMgr(RETURNCODE.ERR_SVC_EXCEPTION, ex.Message.ToString, "LoyaltyRequest.Request")
@@ -554,7 +554,7 @@ Public Class LoyaltyRequest
     Public Function Invoke(ByVal requestXml As String) As String Implements ILoyaltyConnector.Invoke
         Dim response As String = Nothing
         Dim result As Integer = Me.Request(_rawSettingString, requestXml, response)
-        If result <> 0 Then
+        If result <> RETURNCODE.OK Then
             Throw New LoyaltyConnectorException(result, "See logs for further details.")
         End If
         Return response
