@@ -70,8 +70,8 @@ Public Class LoyaltyRequest
         '          requested in the parameter associated with this class
         ' Returns: The Demo response XML
         ' ---------------------------------------------------------------------
-        Dim oResponseDoc As XmlDocument
-        Dim oRTNNode As XmlNode
+        Dim oRequestDoc As XmlDocument
+        Dim oMsgTypeNode As XmlNode
         Dim sResponsePath As String
         Dim sMsgType As String
         Dim oStream As StreamReader = Nothing
@@ -82,28 +82,28 @@ Public Class LoyaltyRequest
         Try
             ' Load the request XMLDoc
             Try
-                oResponseDoc = New XmlDocument
+                oRequestDoc = New XmlDocument
                 ' With no resolver, external entities and DTDs referenced by the request are not
                 ' fetched while it loads.
-                oResponseDoc.XmlResolver = Nothing
-                oResponseDoc.LoadXml(msRequestData)
+                oRequestDoc.XmlResolver = Nothing
+                oRequestDoc.LoadXml(msRequestData)
             Catch ex As Exception
                 ErrorMgr(RETURNCODE.ERR_BAD_XML, "Error Loading Request Document: " & ex.Message.ToString(), "LoyaltyRequest.GetDemoResponse")
                 Return "" ' can't read request
             End Try
             ' Make sure the MsgType node is present and valid
-            With oResponseDoc
-                oRTNNode = .SelectSingleNode("CalrevelLoyaltyMsg/MsgType")
-                If (oRTNNode Is Nothing) Then
+            With oRequestDoc
+                oMsgTypeNode = .SelectSingleNode("CalrevelLoyaltyMsg/MsgType")
+                If (oMsgTypeNode Is Nothing) Then
                     ErrorMgr(RETURNCODE.ERR_BAD_XML, "Error: MsgType node missing. Demo Response cannot be generated", "LoyaltyRequest.GetDemoResponse")
                     Return "" ' can't determine msg type
                 End If
             End With
             ' The type is uppercased, so MsgType "balance" maps to BALANCE.xml whatever case the
             ' request used.
-            sMsgType = oRTNNode.InnerText.ToUpper
-            oResponseDoc = Nothing
-            oRTNNode = Nothing
+            sMsgType = oMsgTypeNode.InnerText.ToUpper
+            oRequestDoc = Nothing
+            oMsgTypeNode = Nothing
             ' create the response path string
             sResponsePath = IO.Path.Combine(Config.GetCalrevelRootPath, "DemoLoyaltyResponses")
             sResponsePath = IO.Path.Combine(sResponsePath, sMsgType & ".xml")
@@ -220,18 +220,18 @@ Public Class LoyaltyRequest
         '          config.LogMessage class.
         ' Returns: NONE
         ' ---------------------------------------------------------------------
-        Dim sbErrLog As New StringBuilder ' Use a stringbuilder to consolidate the log string
+        Dim sbLog As New StringBuilder ' Use a stringbuilder to consolidate the log string
 
         Try
-            sbErrLog.Append("visLOYALVISTA v ")
-            sbErrLog.Append(msVersion)
-            sbErrLog.Append(" Response Log Date: ")
-            sbErrLog.Append(msRequestInitDate)
+            sbLog.Append("visLOYALVISTA v ")
+            sbLog.Append(msVersion)
+            sbLog.Append(" Response Log Date: ")
+            sbLog.Append(msRequestInitDate)
 
-            sbErrLog.Append(Environment.NewLine)
-            sbErrLog.Append("Response XML: " & msResponseData)
+            sbLog.Append(Environment.NewLine)
+            sbLog.Append("Response XML: " & msResponseData)
 
-            Config.LogMessage(APP_NAME, sbErrLog.ToString, Nothing)
+            Config.LogMessage(APP_NAME, sbLog.ToString, Nothing)
             mbRequestLogged = True
         Catch ex As Exception
             ' we lose the msg.
