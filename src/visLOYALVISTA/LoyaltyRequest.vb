@@ -294,12 +294,9 @@ Public Class LoyaltyRequest
         ' Purpose: Returns the Technical Name of the EXE
         ' Returns: String
         ' ---------------------------------------------------------------------
-        Dim sRTNStr As String
-
         ' This is the file holding this class, so the logged version is this connector's, not the
         ' host executable's.
-        sRTNStr = System.Reflection.Assembly.GetExecutingAssembly().Location
-        Return sRTNStr
+        Return System.Reflection.Assembly.GetExecutingAssembly().Location
     End Function
 
     Private Function GetExeVersion() As String
@@ -307,10 +304,7 @@ Public Class LoyaltyRequest
         ' Purpose: Returns the File Version of the EXE
         ' Returns: String
         ' ---------------------------------------------------------------------
-        Dim sRTNStr As String
-
-        sRTNStr = System.Diagnostics.FileVersionInfo.GetVersionInfo(GetExeName).FileVersion
-        Return sRTNStr
+        Return System.Diagnostics.FileVersionInfo.GetVersionInfo(GetExeName).FileVersion
     End Function
 
     ''' <summary>
@@ -361,7 +355,6 @@ Public Class LoyaltyRequest
         ' ---------------------------------------------------------------------
         Dim sParseSettingMsg As String = ""
         Dim oLoyaltyService As New WSCalrevelLoyalty.CalrevelLoyalty
-        Dim sBatchInd As String = ""
         Dim sRequestToSend As String = "" 'request data when compressing 
         Dim UseBatchMode As Boolean
         Dim sCompressedResponse As String = ""
@@ -480,7 +473,6 @@ Public Class LoyaltyRequest
             ' If compression gives nothing, the request falls back to an uncompressed send instead
             ' of failing.
             If mbCompressXML Then
-                sRequestToSend = ""
                 sRequestToSend = util.CompressString(msRequestData)
                 If String.IsNullOrEmpty(sRequestToSend) Then
                     mbCompressXML = False
@@ -497,9 +489,7 @@ Public Class LoyaltyRequest
                 If mbCompressXML Then
                     'If we're using compression, we'll pass that request in compressed form, then uncompress 
                     'before the request data is passed back to the consuming system.
-                    sCompressedResponse = ""
                     sCompressedResponse = oLoyaltyService.InvokeLoyaltyCompressed(sRequestToSend)
-                    msResponseData = ""
                     msResponseData = util.DecompressString(sCompressedResponse)
                     ' An empty decompressed result counts as failure, and the response is not
                     ' logged.
