@@ -6,7 +6,7 @@ Imports Calrevel.Loyalty.Client
 Imports WSCalrevelLoyalty
 
 ''' <summary>
-''' The jobs that reach the loyalty web service, against the stand-in in stubs/ on a free loopback
+''' The calls that reach the loyalty web service, against the stand-in in stubs/ on a free loopback
 ''' port.
 ''' </summary>
 Public Class ServiceTests
